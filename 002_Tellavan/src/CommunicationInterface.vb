@@ -1,0 +1,21 @@
+''' <summary>
+''' One numbered instrument test, with a parameter going in and result strings coming out.
+''' </summary>
+Public Interface ITestCommand
+
+	Property TestNumber() As Integer
+	Property Parameter() As String
+	Property Result() As String()
+
+	ReadOnly Property TestDelay() As System.Int32
+
+
+End Interface
+
+Public Interface IWriteProperty
+	Function GetData() As String()
+
+End Interface
+Public Interface IReadProperty
+	Sub SetData(ByRef DataString As String)
+End Interface

@@ -1,0 +1,50 @@
+Imports System.Xml
+Imports System.Xml.Serialization
+
+Public Class Tools
+  Public Shared Sub SaveToXML(ByVal Filename As String, ByRef deviceData As Object)
+    Dim x As New XmlSerializer(deviceData.GetType)
+    ' A Nothing encoding makes the writer produce UTF-8.
+    Dim xtw As New XmlTextWriter(Filename, Nothing)
+    '
+    xtw.Formatting = Formatting.Indented
+    xtw.Indentation = 4
+    xtw.IndentChar = " "
+    '
+    '
+    x.Serialize(xtw, deviceData)
+    '
+    xtw.Close()
+  End Sub
+
+  Public Shared Sub LoadFromXML(ByVal Filename As String, ByRef deviceData As Object)
+    Dim x As XmlSerializer
+    Dim xtw As XmlTextReader = Nothing
+    '
+    Try
+      x = New XmlSerializer(deviceData.GetType)
+      xtw = New XmlTextReader(Filename)
+      ' Stops the reader from fetching external DTDs or entities named in the file.
+      xtw.XmlResolver = Nothing
+      ' Replaces the caller's variable with a new instance. The object passed in is only used
+      ' for its type.
+      deviceData = x.Deserialize(xtw)
+      '
+      xtw.Close()
+    Finally
+      ' Closes the reader when Deserialize threw before the normal Close.
+      If (Not (xtw Is Nothing)) AndAlso (xtw.ReadState <> System.Xml.ReadState.Closed) Then
+        xtw.Close()
+      End If
+    End Try
+  End Sub
+
+  '
+  Public Shared Function GetAvailableUSBPorts() As String()
+    Return (USB.GetPortAdressses)
+    '
+  End Function
+  '
+  Private Sub New()
+  End Sub
+End Class
