@@ -150,7 +150,7 @@ Friend Class AcquiredPoints
     ''' plus 3 per round.
     ''' </summary>
     <Browsable(False)> _
-    ReadOnly Property WriteCommand() As String()
+    ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             Dim strReturn(24) As String
             Dim Counter As Integer
@@ -177,7 +177,7 @@ Friend Class AcquiredPoints
     ''' give "ERD 0;678;060;".
     ''' </summary>
     <Browsable(False)> _
-    ReadOnly Property ReadCommand() As String
+    ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             If m_ReadMode = eReadMode.RawValues Then
                 ReadCommand = "ERD 0;678;" & Format(m_Count * 2, "000") & ";"

@@ -14,8 +14,10 @@ End Interface
 
 Public Interface IWriteProperty
 	Function GetData() As String()
+	ReadOnly Property WriteCommand() As String()
 
 End Interface
 Public Interface IReadProperty
 	Sub SetData(ByRef DataString As String)
+	ReadOnly Property ReadCommand() As String
 End Interface

@@ -50,7 +50,7 @@ Imports System.ComponentModel
         Return GetData()
     End Function
 
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             Dim Cmd(0) As String
             Cmd(0) = "HCA"

@@ -99,7 +99,7 @@ Public Class DeviceMeasurement
   '
   '
 #Region "IReadProperty"
-  Protected Friend ReadOnly Property ReadCommand() As String
+  Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
     Get
       Return "RDD"
     End Get

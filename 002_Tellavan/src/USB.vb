@@ -119,7 +119,7 @@ Friend Class USB
     ''' </summary>
     Public Shared Function ListDevices() As Long
         Dim lngNumDevs As Int32
-        Dim strSerial As String = Nothing
+        Dim strSerial As String = ""
         Dim ftRes As Int32
 
         ftRes = FT_GetNumDevices(lngNumDevs, strSerial, &H80000000)
@@ -140,7 +140,7 @@ Friend Class USB
         ftRes = FT_ListDevices(PortAddress, lngNumDevs, FT_LIST_ALL Or FT_OPEN_BY_LOCATION)
         ' lngNumDevs goes to the list call as a string by value and is not updated there, so the
         ' count is read with this second call.
-        ftRes = FT_GetNumDevices(lngNumDevs, Nothing, FT_LIST_NUMBER_ONLY)
+        ftRes = FT_GetNumDevices(lngNumDevs, "", FT_LIST_NUMBER_ONLY)
         If lngNumDevs > 0 Then
             ReDim Preserve PortLocation(lngNumDevs - 1)
             For i As Integer = 0 To Math.Min(lngNumDevs - 1, PortAddress.Length - 1)
@@ -164,7 +164,7 @@ Friend Class USB
         Dim buf(15) As Char
         Dim ftres As Integer
         ftres = FT_ListDevices(PortAddress, lngNumDevs, FT_LIST_ALL Or FT_OPEN_BY_LOCATION)
-        ftres = FT_GetNumDevices(lngNumDevs, Nothing, FT_LIST_NUMBER_ONLY)
+        ftres = FT_GetNumDevices(lngNumDevs, "", FT_LIST_NUMBER_ONLY)
         If lngNumDevs > 0 Then
             For i = 0 To Math.Min(lngNumDevs - 1, PortAddress.Length - 1)
                 If PortAddress(i) = 0 Then

@@ -26,7 +26,7 @@ namespace Hygrolink
        {
           InitializeComponent();			
  
-          mDevice.PortType = ePortType.evUSBSensirion;
+          mDevice.PortType = ePortType.USB;
           mDevice.PortAddress = String.Empty;
           mActivePorts = null;
           mConPortAdr = string.Empty;

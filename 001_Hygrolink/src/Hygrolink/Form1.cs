@@ -55,7 +55,7 @@ namespace Hygrolink
 			try
 			{
 				this.InitializeComponent();
-				this.mDevice.PortType = ePortType.USBVCP;
+				this.mDevice.PortType = ePortType.USB;
 				this.mDevice.PortAddress = string.Empty;
 				this.mIsConnected = false;
 				this.mDevName = string.Empty;

@@ -907,7 +907,7 @@ Namespace HF5
         End Set
     End Property
 
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             ' Builds "ERD 0;000;143;". Update_ID + 4 = 143 is the end of the 4-byte Update_ID
             ' field and equals READLENGTH, so the reply is expected to fill the whole buffer.
@@ -922,7 +922,7 @@ Namespace HF5
 
     Private m_WriteMode As eWriteMode = eWriteMode.WRITE_PROPERTIES
 
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             ' Seven entries: "EWR" for blocks 0..5, then "TST" in the last slot, matching
             ' GetData's layout. The other mode gives a single "EWR" to match GetData's single
@@ -1128,7 +1128,7 @@ End Class
         End Get
     End Property
 
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             Return "RDSX"
         End Get

@@ -130,7 +130,7 @@ Namespace HF5
 
         End Function
 
-        Protected Friend ReadOnly Property WriteCommand() As String()
+        Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
             Get
                 Dim cmd() As String
                 ' Must give the same chunk count as GetData, which is one "EWR" per chunk.

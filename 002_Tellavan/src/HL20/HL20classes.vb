@@ -349,7 +349,7 @@ Namespace HL20
 
         Private m_Time As Date
 
-        Protected Friend ReadOnly Property WriteCommand() As String()
+        Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
             Get
                 Return New String() {"TID"}
             End Get

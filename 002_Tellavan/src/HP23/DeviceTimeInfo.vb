@@ -13,7 +13,7 @@ Public Class DeviceTimeInfo : Implements IWriteProperty
 
     Private m_Time As DateTime
 
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             Dim s() As String = {"TID"}
             Return s

@@ -154,14 +154,14 @@ Public Class HP23FormulaInterpreter : Implements IReadProperty, IWriteProperty
         Next
     End Sub
 
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             ' Reads the whole block: 2400 is ADDRESS in hex and 00E1 is LENGTH 225.
             ReadCommand = "HRD 240000E1"
         End Get
     End Property
 
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             Dim s() As String
             Dim n As Integer

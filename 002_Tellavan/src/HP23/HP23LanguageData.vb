@@ -236,7 +236,7 @@ Public Class HP23LanguageData : Implements IWriteProperty
     End Function
 
     'Schreiben
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             'Alle Sprachen "löschen"
             Dim s() As String

@@ -832,7 +832,7 @@ Public Class HP23Properties
     ''' <summary>
     ''' Reads 0x0180 bytes starting at device address 0x0040, i.e. the whole block in one request.
     ''' </summary>
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             ReadCommand = "HRD 00400180"
         End Get
@@ -875,7 +875,7 @@ Public Class HP23Properties
     ''' 7 and TST at index 8, nine in all.
     ''' </summary>
     <Browsable(False)> _
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             Dim strReturn(1) As String
 

@@ -21,7 +21,7 @@ Public Class DeviceStatusInfo
 
     Protected Data() As String
 
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             ReadCommand = "RDS"
         End Get
@@ -290,12 +290,12 @@ Public Class DeviceLogSettings
         End Set
     End Property
 
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             ReadCommand = "HRD 020000C0"
         End Get
     End Property
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             ReDim WriteCommand(0)
             WriteCommand(0) = "LGC"
@@ -386,7 +386,7 @@ Public Class DeviceLogFile
     ''' 40000. ReadFileSize 1000 gives 1020 and "HRD 63C003FC". Sizes from 39980 to 40000 are sent
     ''' unchanged.
     ''' </summary>
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             'starting adress
             Dim Len As Integer = m_ReadFileSize
@@ -693,7 +693,7 @@ Friend Class DeviceFDAInfoEx
         End Set
     End Property
 
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             ReadCommand = "HRD 01C00040"
         End Get
@@ -701,7 +701,7 @@ Friend Class DeviceFDAInfoEx
     ''' <summary>
     ''' There is one "HWR" per string from GetData, so both must keep the same count and order.
     ''' </summary>
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             Dim tmp() As String
             ReDim tmp(0)

@@ -45,7 +45,7 @@ Namespace HP23
         End Property
 
 
-        Protected Friend ReadOnly Property ReadCommand() As String
+        Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
             Get
                 Dim Start As String
                 Dim Size As String
@@ -387,14 +387,14 @@ Namespace HP23
             End Set
         End Property
 
-        Protected Friend ReadOnly Property ReadCommand() As String
+        Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
             Get
                 ' Gives "HRD 020000C0".
                 Return "HRD " & Format(ADDRESS, "X4") & Format(LENGTH, "X4")
             End Get
         End Property
 
-        Protected Friend ReadOnly Property WriteCommand() As String()
+        Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
             Get
                 Dim cmd(0) As String
                 If SlaveMode = False Then

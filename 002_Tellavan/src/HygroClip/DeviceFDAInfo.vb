@@ -21,7 +21,7 @@ Namespace HygroClip
         Protected Data() As Byte
 
 
-        Protected Friend ReadOnly Property ReadCommand() As String
+        Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
             Get
                 ' This yields "ERD 0;1698;123;". The "000" format only pads short numbers; it
                 ' never cuts 1698 to three digits.

@@ -469,7 +469,7 @@ Friend Class DeviceFDAInfoEx
 
 #Region "Interface Methods"
 
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             ' The whole block is read with one command. Format "000" does not truncate, so the
             ' address goes out as 1698.
@@ -477,7 +477,7 @@ Friend Class DeviceFDAInfoEx
         End Get
     End Property
 
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             ' One EWR per 26-byte chunk: (123 - 1) / 26 floored is 4, giving 5 commands that pair
             ' by index with the 5 strings from GetData.

@@ -62,7 +62,7 @@ Public Class DeviceLogFile
         End Property
     End Class
 
-    Protected Friend Overridable ReadOnly Property ReadCommand() As String
+    Protected Friend Overridable ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             Dim LoggCount As Integer
             ' After overflow the ring has 2001 three-byte slots, one of them the FF FF FF marker,

@@ -94,13 +94,13 @@ Implements IReadProperty, _
     Protected m_Size As Integer
 #End Region
 #Region "Interface Methods"
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             Return "LGC"
         End Get
     End Property
 
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             Return New String() {"LGC"}
         End Get

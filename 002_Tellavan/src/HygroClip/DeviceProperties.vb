@@ -947,14 +947,14 @@ Public Class DeviceProperties
 
 #Region "DeviceAccess IReadWriteProperty"
 
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             ' With ADDRESS 52 and LENGTH 155 this gives "ERD 0;052;155;".
             Return "ERD 0;" & Format(ADDRESS, "000") & ";" & Format(LENGTH, "000") & ";"
         End Get
     End Property
 
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             ' LENGTH / 26 is 5.96, which floors to 5, so the array has indexes 0 to 6. Index k
             ' pairs with GetData()(k).
@@ -1245,14 +1245,14 @@ Friend Class DeviceSensorQuality
 
 #Region "DeviceAccess IReadWriteProperty"
 
-    Protected Friend ReadOnly Property ReadCommand() As String
+    Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
             Return "ERD 0;" & Format(ADDRESS, "000") & ";" & Format(LENGTH, "000") & ";"
         End Get
     End Property
 
 
-    Protected Friend ReadOnly Property WriteCommand() As String()
+    Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
             ' LENGTH / 26 is 1.19, which floors to 1, so there are two "EWR" entries and no
             ' closing command.

@@ -6,7 +6,7 @@ Namespace HygroClip
         ''' Defaults until SetData runs: numeric fields read as 0, Language and Password as "?".
         ''' </summary>
         Protected Data() As String = {"0", "0", "0", "0", "0", "0", "?", "0", "?"}
-        ReadOnly Property ReadCommand() As String
+        ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
             Get
                 Return "RDSX"
             End Get

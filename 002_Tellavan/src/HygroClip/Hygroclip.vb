@@ -59,7 +59,7 @@ Namespace HygroClip
                 ' Ten points are requested whatever the acquired count, and they are read before
                 ' the adjust command is written.
                 AcqPoints.Count = 10
-                AcqPoints.ReadMode = tellavan.HygroClip.AcquiredPoints.eReadMode.AdjValues
+                AcqPoints.ReadMode = Tellavan.AcquiredPoints.eReadMode.AdjValues
                 Read(AcqPoints)
 
                 Dim Prop As New DeviceAdjust

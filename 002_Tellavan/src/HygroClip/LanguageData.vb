@@ -105,7 +105,7 @@ Namespace HygroClip
             Return GetData()
         End Function
 
-        Protected Friend ReadOnly Property WriteCommand() As String()
+        Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
             Get
                 ' This must give as many "EWR" entries as GetData gives records; with defaults
                 ' Floor(628/26) = 24, so 25 entries.
