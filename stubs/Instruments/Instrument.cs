@@ -131,7 +131,7 @@ namespace Instruments
             string answer;
             try
             {
-                answer = Answer(command, data);
+                answer = Answer(command, data, slave);
             }
             catch (Exception)
             {
@@ -143,7 +143,7 @@ namespace Instruments
             return Encoding.ASCII.GetBytes(reply);
         }
 
-        private string Answer(string command, string data)
+        private string Answer(string command, string data, bool slave)
         {
             string[] f = data.Split(';');
             switch (command)
@@ -151,6 +151,8 @@ namespace Instruments
                 case "HRD":
                     return Hex(Ram, Convert.ToInt32(data.Substring(0, 4), 16), Convert.ToInt32(data.Substring(4, 4), 16));
                 case "HWR":
+                    // The slave cable carries at most 52 data bytes a frame.
+                    if (slave && data.Length > 4 + 2 * 52) return "ERR";
                     lastWriteAddress = Convert.ToInt32(data.Substring(0, 4), 16);
                     for (int i = 4; i + 1 < data.Length; i += 2)
                         Ram[lastWriteAddress + (i - 4) / 2] = Convert.ToByte(data.Substring(i, 2), 16);

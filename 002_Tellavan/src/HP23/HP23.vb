@@ -56,9 +56,9 @@ Public NotInheritable Class HP23 : Inherits DeviceBase
         Dim loggerFda As DeviceFDAInfoEx
         Dim timeFda As DeviceFDAInfoEx
 
-        ' Only a public property named exactly SlaveMode is matched. It gets the connection's
+        ' A property named exactly SlaveMode, public or Friend, is matched. It gets the connection's
         ' slave flag before MyBase.Write is called, because block and command layout depend on it.
-        For Each pinfo In deviceData.GetType().GetProperties
+        For Each pinfo In deviceData.GetType().GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
             If pinfo.Name = "SlaveMode" Then
                 pinfo.SetValue(deviceData, Me.Slave, Nothing)
             End If

@@ -216,7 +216,7 @@ Public Class HP23LanguageData : Implements IWriteProperty
             ' Floor(2048 / 52) = 39, so there are 40 blocks and the last holds 2048 - 39 * 52 = 20
             ' bytes. With "21;" this gives 41 strings, the same count as WriteCommand.
             For i = 0 To CInt(Math.Floor(LENGTH / 52))
-                s(i) = Format(ADDRESS + i * 52, "X4")
+                s(i) = Format(ADDRESS + m_LanguageNumber * LENGTH + i * 52, "X4")
 
                 For n = 0 To 51
                     If i * 52 + n >= LENGTH Then Exit For

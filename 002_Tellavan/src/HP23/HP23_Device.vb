@@ -297,8 +297,8 @@ Public Class DeviceLogSettings
     End Property
     Protected Friend ReadOnly Property WriteCommand() As String() Implements IWriteProperty.WriteCommand
         Get
-            ReDim WriteCommand(0)
-            WriteCommand(0) = "LGC"
+            Dim s() As String = {"LGC"}
+            Return s
         End Get
     End Property
     Protected Friend Sub SetData(ByRef DataString As String) Implements IReadProperty.SetData
@@ -313,11 +313,12 @@ Public Class DeviceLogSettings
     ''' give "1;1;027;00090;". No other bytes of the block are sent.
     ''' </summary>
     Protected Friend Function GetData() As String() Implements IWriteProperty.GetData
-        ReDim GetData(0)
-        GetData(0) = Format(Data(0), "0") & ";"
-        GetData(0) &= Format(Data(1), "0") & ";"
-        GetData(0) &= Format(Data(2), "000") & ";"
-        GetData(0) &= Format(Intervall.TotalSeconds, "00000") & ";"
+        Dim s(0) As String
+        s(0) = Format(Data(0), "0") & ";"
+        s(0) &= Format(Data(1), "0") & ";"
+        s(0) &= Format(Data(2), "000") & ";"
+        s(0) &= Format(Intervall.TotalSeconds, "00000") & ";"
+        Return s
     End Function
     Public Sub New()
 

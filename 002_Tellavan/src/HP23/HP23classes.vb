@@ -425,8 +425,8 @@ Namespace HP23
 
         Protected Friend Function GetData() As String() Implements IWriteProperty.GetData
             Dim cmd() As String
-            Dim Address As Integer
-            Dim Length As Integer
+            Dim chunkAddress As Integer
+            Dim chunkLength As Integer
             ReDim cmd(0)
             If SlaveMode = False Then
                 ReDim cmd(1)
@@ -439,15 +439,15 @@ Namespace HP23
             Else
                 ' The same 161 bytes are split into 52-byte chunks at 021F, 0253, 0287 and 02BB.
                 ' The last chunk holds 5 bytes.
-                Address = 511 + 32  ''Name begins at address 32
-                Length = LENGTH - 31
+                chunkAddress = 511 + 32  ''Name begins at address 32
+                chunkLength = LENGTH - 31
 
-                ReDim cmd(CInt(Math.Floor(Length / 52)) + 1)
+                ReDim cmd(CInt(Math.Floor(chunkLength / 52)) + 1)
 
-                For i As Integer = 0 To CInt(Math.Floor(Length / 52))
-                    cmd(i) = Format(Address + i * 52, "X4")
+                For i As Integer = 0 To CInt(Math.Floor(chunkLength / 52))
+                    cmd(i) = Format(chunkAddress + i * 52, "X4")
                     For j As Integer = 0 To 51
-                        If 52 * i + j >= Length Then Exit For
+                        If 52 * i + j >= chunkLength Then Exit For
                         cmd(i) = cmd(i) & Format(Data(52 * i + j + 31), "X2")
                     Next
                 Next
