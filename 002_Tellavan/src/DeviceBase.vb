@@ -468,7 +468,7 @@ Public Class DeviceBase
 
                 If Response.Status = AsciiProtocol.eCODE.SUCCESS Then
                     If Response.Data = "OK" And Response.Command = "ren" Then
-                        If Not Me.CommViaHCC Then Address = Response.Address
+                        If Not Me.CommViaHCC Then Me.Address = Response.Address
                         status = AsciiProtocol.eCODE.SUCCESS
                     Else
                         status = AsciiProtocol.eCODE.DATA_ERROR

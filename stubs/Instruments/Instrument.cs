@@ -244,7 +244,7 @@ namespace Instruments
         private string Test(int test, string parameter)
         {
             if (test == 20) BatchSize[int.Parse(parameter)] = 0;
-            if (test == 15 || test == 12) WriteProtected = parameter == "171";
+            if (test == 15 || test == 12) WriteProtected = parameter != "000";
             if (test == 21 && lastWriteAddress >= 1024)
             {
                 int area = 1024 + (lastWriteAddress - 1024) / 2048 * 2048;

@@ -909,9 +909,9 @@ Namespace HF5
 
     Protected Friend ReadOnly Property ReadCommand() As String Implements IReadProperty.ReadCommand
         Get
-            ' Builds "ERD 0;000;143;". Update_ID + 4 = 143 is the end of the 4-byte Update_ID
+            ' Builds "ERD 0;042;143;", from ADDRESS like the writes. Update_ID + 4 = 143 is the end of the 4-byte Update_ID
             ' field and equals READLENGTH, so the reply is expected to fill the whole buffer.
-            Return "ERD 0;" & Format(eAdr.Bits1, "000") & ";" & Format(eAdr.Update_ID + 4, "000") & ";"
+            Return "ERD 0;" & Format(ADDRESS + eAdr.Bits1, "000") & ";" & Format(eAdr.Update_ID + 4, "000") & ";"
         End Get
     End Property
 

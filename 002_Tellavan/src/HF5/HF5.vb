@@ -36,6 +36,14 @@ Namespace HF5
             TestCommand(Test)
         End Sub
 
+        Public Overloads Sub Write(ByRef deviceData As IWriteProperty)
+            MyBase.Write(deviceData)
+        End Sub
+
+        Public Overloads Sub Write(ByRef deviceData As IWriteProperty, readTimeout As Integer)
+            MyBase.Write(deviceData, readTimeout)
+        End Sub
+
     End Class
 
 End Namespace

@@ -68,7 +68,7 @@ Namespace HygroClip
             Dim bytearray(m_Text21.Length * 21 + m_Text10.Length * 10 + 11) As Byte
             ' There is one record per 26 bytes. With defaults Floor(629/26) = 24 as upper bound
             ' gives 25 records, the last holding 629 - 624 = 5 bytes.
-            ReDim GetData(Math.Floor((bytearray.Length) / 26))
+            Dim records(Math.Floor((bytearray.Length) / 26)) As String
             Dim tmp As String
             Dim x, y As Integer
             Dim ascii As New System.Text.ASCIIEncoding
@@ -90,16 +90,17 @@ Namespace HygroClip
                 ascii.GetBytes(tmp, 0, 10, bytearray, m_Text21.Length * 21 + 12 + x * 10)
             Next
 
-            For x = 0 To GetData.Length - 1
+            For x = 0 To records.Length - 1
                 ' Each record is "1;", the 3-digit start offset, then each byte as 3 decimal
                 ' digits; e.g. record 1 begins "1;026;".
-                GetData(x) = "1;" & Format(x * 26, "000") & ";"
+                records(x) = "1;" & Format(x * 26, "000") & ";"
                 For y = 0 To 25
                     ' The loop stops at the end of the buffer, so only the last record is short.
                     If x * 26 + y >= bytearray.Length Then Exit For
-                    GetData(x) &= Format(bytearray(x * 26 + y), "000") & ";"
+                    records(x) &= Format(bytearray(x * 26 + y), "000") & ";"
                 Next
             Next
+            Return records
         End Function
         Private Function IWriteProperty_GetData() As String() Implements IWriteProperty.GetData
             Return GetData()
