@@ -20,8 +20,11 @@ namespace Instruments
         public string Language = "English";
         public bool WriteProtected;
         public readonly byte[] Ram = new byte[0x10000];       // HRD / HWR, hex addresses
-        public readonly byte[] Eeprom = new byte[0x1000];     // ERD / EWR bank 0, decimal addresses
+        public readonly byte[] Eeprom = new byte[0x2000];     // ERD / EWR bank 0, decimal addresses
         public readonly int[] BatchSize = new int[8];
+        public double Humidity = 45.2, Temperature = 21.4;
+        // HygroClip and HL20 logger: status, mode, interval and time in 5 s steps, entry count.
+        public int LogStatus, LogMode = 1, LogInterval5 = 12, LogTime5, LogCount;
         private TimeSpan clockOffset;
         private int lastWriteAddress = -1;
         private TcpListener listener;
@@ -31,6 +34,7 @@ namespace Instruments
             Kind = kind;
             Serial = serial;
             if (kind == "hp23") RecordHp23();
+            if (kind == "hygroclip" || kind == "hl20") RecordProbeLog();
         }
 
         public DateTime Clock { get { return DateTime.Now + clockOffset; } }
@@ -176,6 +180,8 @@ namespace Instruments
                     return "OK";
                 case "TST":
                     return Test(int.Parse(f[0]), f.Length > 1 ? f[1] : "");
+                case "HCA":
+                    return Adjust(int.Parse(f[1]), int.Parse(f[2]), double.Parse(f[3], CultureInfo.InvariantCulture));
                 case "REN":
                     if (f[0].Trim() != Serial) return "ERR";
                     Address = int.Parse(f[1]);
@@ -216,14 +222,16 @@ namespace Instruments
                 return string.Format("{0};3900;5000;3;1;0;{1};{2};{3};30;1;{4}", Seconds(Clock), Ram[LogSettings],
                     LogBytes(), string.Join(";", BatchSize), Language);
             }
-            return string.Format("{0}3;0;0;1;0;30;{1};{2};0000", data, Language, WriteProtected ? 1 : 0);
+            string status = string.Format("{0}4050;0;{1};1;{2};30;{3};{4};", data, Eeprom[AcquiredCount], LogStatus % 2,
+                Language, WriteProtected ? 1 : 0);
+            return status + (Kind == "hl20" ? Seconds(Clock) + ";0000" : "0000");
         }
 
         private string Measurement()
         {
             string description = Text(Properties + 0xB0, 12);
-            string probe = "1;{0};%rH;0;=;{1};C;0;=;Td;{2};C;0;=;1;V1.2;{3};HC2;0;";
-            return string.Format(CultureInfo.InvariantCulture, probe, "45.20", "21.40", "9.05", Serial + "1")
+            string probe = "1;{0:0.00};%rH;0;=;{1:0.00};C;0;=;Td;{2};C;0;=;1;V1.2;{3};HC2;0;";
+            return string.Format(CultureInfo.InvariantCulture, probe, Humidity, Temperature, "9.05", Serial + "1")
                 + string.Format(CultureInfo.InvariantCulture, probe, "50.10", "22.30", "11.47", Serial + "2")
                 + "5;0;0;Relay 1;"
                 + string.Format("6;23;V2.1;{0};{1};0;", Serial, description);
@@ -237,8 +245,66 @@ namespace Instruments
                 Ram[LogSettings + 1] = byte.Parse(f[1]);
                 Ram[LogSettings + 2] = byte.Parse(f[2]);
                 BitConverter.GetBytes(ushort.Parse(f[3])).CopyTo(Ram, LogSettings + 4);
+                return "OK";
             }
+            if (f[0].Length == 0)
+                return string.Format("{0};{1};{2};{3};{4};", LogStatus, LogMode, LogInterval5, LogTime5, LogCount);
+            LogStatus = int.Parse(f[0]);
+            LogMode = int.Parse(f[1]);
+            LogInterval5 = int.Parse(f[2]);
+            LogTime5 = int.Parse(f[3]);
             return "OK";
+        }
+
+        // ---------------- HygroClip and HL20 ----------------
+        private const int AcquiredRaw = 678, AcquiredRef = 878, AcquiredTemp = 1078, AcquiredCount = 1282, ClipLog = 2176;
+
+        // HCA parameter 1 is humidity, 2 temperature; action 0 acquires a point, 1 adjusts, 2
+        // restores the factory adjustment.
+        private string Adjust(int parameter, int action, double reference)
+        {
+            int count = Eeprom[AcquiredCount];
+            if (parameter == 1 && action == 0)
+            {
+                if (count >= 100) return "ERR";
+                BitConverter.GetBytes((short)(Humidity * 100)).CopyTo(Eeprom, AcquiredRaw + count * 2);
+                BitConverter.GetBytes((ushort)(reference * 100)).CopyTo(Eeprom, AcquiredRef + count * 2);
+                BitConverter.GetBytes((short)(Temperature * 100)).CopyTo(Eeprom, AcquiredTemp + count * 2);
+                Eeprom[AcquiredCount]++;
+            }
+            else if (parameter == 1 && action == 1)
+            {
+                if (count == 0) return "ERR";
+                Humidity = BitConverter.ToUInt16(Eeprom, AcquiredRef + (count - 1) * 2) / 100.0;
+                Eeprom[AcquiredCount] = 0;
+            }
+            else if (parameter == 2 && action == 1)
+                Temperature = reference;
+            else if (action == 2)
+            {
+                Humidity = 45.2;
+                Temperature = 21.4;
+                Eeprom[AcquiredCount] = 0;
+            }
+            else
+                return "ERR";
+            return "OK";
+        }
+
+        // A stopped log of five entries, one a minute, the time being that of the last entry.
+        private void RecordProbeLog()
+        {
+            byte[] log = Kind == "hl20" ? Ram : Eeprom;
+            int start = Kind == "hl20" ? 0 : ClipLog;
+            LogCount = 5;
+            LogTime5 = Seconds(DateTime.Now) / 5;
+            for (int i = 0; i < LogCount; i++)
+            {
+                int value = (450 + i * 5) + ((210 + i) * 2 + 2000) * 1024;
+                log[start + i * 3] = (byte)value;
+                log[start + i * 3 + 1] = (byte)(value >> 8);
+                log[start + i * 3 + 2] = (byte)(value >> 16);
+            }
         }
 
         private string Test(int test, string parameter)
