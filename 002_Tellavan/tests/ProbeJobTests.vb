@@ -26,7 +26,7 @@ Public Class ProbeJobTests
             Dim clip As New HygroClip.Hygroclip(ePortType.TCP, standIn.TcpAddress, " "c, 99, False)
             Dim language As New HygroClip.LanguageData With {.Language = "Deutsch"}
             clip.Write(language)
-            Assert.Equal("Deutsch", Text.Encoding.ASCII.GetString(standIn.Device.Eeprom, 0, 7))
+            Assert.Equal("Deutsch", Text.Encoding.ASCII.GetString(standIn.Device.LanguageBank, 0, 7))
             clip.SetWriteProtection(True)
             Assert.True(standIn.Device.WriteProtected)
         End Using

@@ -21,6 +21,7 @@ namespace Instruments
         public bool WriteProtected;
         public readonly byte[] Ram = new byte[0x10000];       // HRD / HWR, hex addresses
         public readonly byte[] Eeprom = new byte[0x2000];     // ERD / EWR bank 0, decimal addresses
+        public readonly byte[] LanguageBank = new byte[0x2000]; // ERD / EWR bank 1, the language texts
         public readonly int[] BatchSize = new int[8];
         public double Humidity = 45.2, Temperature = 21.4;
         // HygroClip and HL20 logger: status, mode, interval and time in 5 s steps, entry count.
@@ -164,10 +165,10 @@ namespace Instruments
                 case "ERD":
                     {
                         int start = int.Parse(f[1]), length = int.Parse(f[2]);
-                        return string.Concat(Enumerable.Range(start, length).Select(a => Eeprom[a] + ";"));
+                        return string.Concat(Enumerable.Range(start, length).Select(a => Bank(f[0])[a] + ";"));
                     }
                 case "EWR":
-                    for (int i = 2; i < f.Length && f[i].Length > 0; i++) Eeprom[int.Parse(f[1]) + i - 2] = byte.Parse(f[i]);
+                    for (int i = 2; i < f.Length && f[i].Length > 0; i++) Bank(f[0])[int.Parse(f[1]) + i - 2] = byte.Parse(f[i]);
                     return "OK";
                 case "RDS":
                     return Status(data);
@@ -190,6 +191,8 @@ namespace Instruments
                     return "ERR";
             }
         }
+
+        private byte[] Bank(string bank) { return bank == "1" ? LanguageBank : Eeprom; }
 
         private static string Hex(byte[] memory, int start, int length)
         {
