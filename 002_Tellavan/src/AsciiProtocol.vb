@@ -171,8 +171,11 @@ Friend Class AsciiProtocol
                 ' CR) are left out of s.
                 s = ascii.GetString(ReadList.ToArray, 0, ReadList.Count - 2)
                 ' Checksum(Byte()) sums all bytes but the last two, the same span the string
-                ' version covers in CheckReceivedString.
-                If Checksum(ReadList.ToArray) = Asc(checkSumChar) Or checkSumChar = "}" Then
+                ' version covers in CheckReceivedString. As there, a frame shorter than nine
+                ' bytes is DATA_ERROR.
+                If ReadList.Count < 9 Then
+                    ReadMessage.Status = eCODE.DATA_ERROR
+                ElseIf Checksum(ReadList.ToArray) = Asc(checkSumChar) Or checkSumChar = "}" Then
                     ReadMessage.ID = s(1)
                     ReadMessage.Address = Val(s.Substring(2, 2))
                     ReadMessage.Command = s.Substring(4, 3)

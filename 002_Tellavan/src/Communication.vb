@@ -77,11 +77,13 @@ Friend Class Communication
       d = SearchDriver(Port, Address)
 
       If d = -1 Then
+        SyncLock messagesLock
         If Port = ePortType.COM Then Driver.Add(New RS232(CByte(Address), m_RS232TimeoutOffset))
         If Port = ePortType.COM_API Then Driver.Add(New RS232API(CByte(Address), m_RS232TimeoutOffset))
         If Port = ePortType.USB Then Driver.Add(New USB(CInt(Address), m_USBTimeoutOffset))
         If Port = ePortType.TCP Then Driver.Add(New TCP(Address, m_EthernetTimeoutOffset))
         d = Driver.Count - 1
+        End SyncLock
       End If
       Dim res As eOpenResult
       Dim endTime = Environment.TickCount + Wait
@@ -151,7 +153,7 @@ Friend Class Communication
     d = SearchDriver(Handle)
     If d >= 0 AndAlso TypeOf Driver(d) Is TCP Then
       Dim tcpDriver As TCP = Driver(d)
-      r = tcpDriver.ReadAll(Data, 500)
+      r = tcpDriver.ReadAll(Data, Timeout)
       Return r
     Else
       Return -2
@@ -208,9 +210,11 @@ Friend Class Communication
     Dim d As IPortDriver
     SearchDriver = -1
     If Driver Is Nothing Then Return SearchDriver
+    SyncLock messagesLock
     For Each d In Driver
       If d.Handle = Handle Then SearchDriver = Driver.IndexOf(d)
     Next
+    End SyncLock
   End Function
 #End Region
 

@@ -297,6 +297,7 @@ Public Class DeviceBase
         Catch readException As ReadDataException
             Throw
         Catch ex As ApplicationException
+            Communication.Close(Handle)
             status = AsciiProtocol.eCODE.EXCEPTION_ERROR
             Throw New Tellavan.ReadDataException(([Enum].GetName(GetType(AsciiProtocol.eCODE), status)))
         Catch ex As Exception
@@ -409,6 +410,7 @@ Public Class DeviceBase
             Throw
 
         Catch appException As ApplicationException
+            Communication.Close(Handle)
             Throw New Tellavan.ReadDataException(appException.Message)
         Catch ex As Exception
             Communication.Close(Handle)
@@ -491,6 +493,7 @@ Public Class DeviceBase
             Throw
 
         Catch appException As ApplicationException
+            Communication.Close(Handle)
             Throw New Tellavan.ReadDataException(appException.Message)
         Catch ex As Exception
             Communication.Close(Handle)
@@ -578,6 +581,7 @@ Public Class DeviceBase
             Throw
 
         Catch appException As ApplicationException
+            Communication.Close(Handle)
             Throw New Tellavan.ReadDataException(appException.Message)
         Catch ex As Exception
             Communication.Close(Handle)

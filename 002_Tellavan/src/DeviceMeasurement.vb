@@ -151,7 +151,7 @@ Public Class DeviceMeasurement
     s = DataString.Split(";"c)
     '
     While (i < s.Length)
-      If Val(s(i)) = 1 Then ' ProbeData S1
+      If s.Length >= i + 19 AndAlso Val(s(i)) = 1 Then ' ProbeData S1
         probe += 1
         ' The array only grows. Existing ProbeData objects are reused, so references a caller
         ' already holds keep seeing new values.
@@ -165,10 +165,10 @@ Public Class DeviceMeasurement
         Array.Copy(s, i, x, 0, 19)
         m_Probes(probe - 1).DataString = x
         ' CopyDevice Data to our local
-        DeviceData(0) = CStr(m_Probes(0).ProbeModel)
-        DeviceData(1) = m_Probes(0).ProbeVersion
-        DeviceData(2) = m_Probes(0).ProbeSerialnumber
-        DeviceData(3) = m_Probes(0).ProbeDescription
+        DeviceData(0) = CStr(m_Probes(probe - 1).ProbeModel)
+        DeviceData(1) = m_Probes(probe - 1).ProbeVersion
+        DeviceData(2) = m_Probes(probe - 1).ProbeSerialnumber
+        DeviceData(3) = m_Probes(probe - 1).ProbeDescription
         DeviceData(4) = s(i + 18)
         i += 19
         '

@@ -169,6 +169,7 @@ Friend Class RS232
             If s(1) = "e" Then
                 ComPort.Parity = Parity.Even
             End If
+            If s(1) = "o" Then ComPort.Parity = Parity.Odd
             If s(2) = "7" Then
                 ComPort.DataBits = 7
             End If
@@ -178,6 +179,7 @@ Friend Class RS232
             If s(3) = "1" Then
                 ComPort.StopBits = StopBits.One
             End If
+            If s(3) = "2" Then ComPort.StopBits = StopBits.Two
 
 
         End If

@@ -414,7 +414,7 @@ Friend Class RS232API
 
         SyncLock Me
             Try
-                If m_PortOpen Then
+                If m_PortOpen Or mhRS <> INVALID_HANDLE_VALUE Then
                     If mhRS <> INVALID_HANDLE_VALUE Then
                         CloseHandle(mhRS)
                         ' The handle is marked invalid whatever CloseHandle returns.
@@ -485,6 +485,7 @@ Friend Class RS232API
 
 
             End If
+            If s(1) = "o" Then meParity = DataParity.Parity_Odd
             If s(2) = "7" Then
                 miDataBit = 7
             End If
@@ -495,6 +496,7 @@ Friend Class RS232API
                 meStopBit = DataStopBit.StopBit_1
 
             End If
+            If s(3) = "2" Then meStopBit = DataStopBit.StopBit_2
 
         End If
     End Sub
@@ -522,9 +524,10 @@ Friend Class RS232API
 
                     If (lResult = 0) Then Throw New ApplicationException("Read Error - Bytes Read " & BytesRead.ToString() & " of " & Length.ToString() & ".")
 
-                    ' A timeout shows up as a short read: the count is returned, possibly 0, and
-                    ' Data is left untouched. Only a full read replaces Data.
+                    ' A timeout shows up as a short read: the count is returned, possibly 0. Data
+                    ' is replaced by any bytes that did arrive and left untouched when none did.
                     If (BytesRead < Length) Then
+                        If BytesRead > 0 Then Data = mabtRxBuf
                         Return BytesRead
                     Else
                         Read = BytesRead

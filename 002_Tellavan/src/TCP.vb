@@ -117,11 +117,12 @@ Friend Class TCP
                             If Open = Communication.eOpenResult.Success And m_IPAddress <> "127.0.0.1" Then
                                 Dim timeOutMicroSeconds As Integer = 1000 * 10
                                 If TCPserver.Poll(timeOutMicroSeconds, SelectMode.SelectRead) Then
-                                    Me.Close() : Return Communication.eOpenResult.PortError
+                                    TCPserver.Close() : Return Communication.eOpenResult.PortError
                                 End If
                             End If
 
                         End If
+                        If Open <> Communication.eOpenResult.Success Then TCPserver.Close()
 
                     End If
                     ' m_PortOpen is set only after every check passed, so a failed open leaves the
@@ -135,6 +136,7 @@ Friend Class TCP
                 End If
 
             Catch ex As Net.Sockets.SocketException
+                If TCPserver IsNot Nothing Then TCPserver.Close()
                 Open = Communication.eOpenResult.PortError
                 ' Error code 10061 is reported as Busy, and every other socket error as PortError.
                 If ex.ErrorCode = 10061 Then Open = Communication.eOpenResult.Busy
@@ -149,7 +151,7 @@ Friend Class TCP
     Public Sub Close() Implements IPortDriver.Close
         SyncLock Me
             If m_PortOpen = True Then
-                If TCPserver.Connected Then TCPserver.Close()
+                TCPserver.Close()
                 Thread.Sleep(10)
                 m_PortOpen = False
             End If
@@ -168,7 +170,7 @@ Friend Class TCP
                 ' Read sees only the answer to this command.
                 If TCPserver.Available > 0 Then
                     Dim garbage(TCPserver.Available) As Byte
-                    TCPserver.Receive(garbage, TCPserver.Available, Nothing)  'trash handling if the reset string was malformed
+                    TCPserver.Receive(garbage, garbage.Length, Nothing)  'trash handling if the reset string was malformed
                 End If
                 Dim Ret As Integer
                 Ret = TCPserver.Send(Data, Data.Length, Nothing)

@@ -12,9 +12,11 @@ Public Class Tools
     xtw.IndentChar = " "
     '
     '
-    x.Serialize(xtw, deviceData)
-    '
-    xtw.Close()
+    Try
+      x.Serialize(xtw, deviceData)
+    Finally
+      xtw.Close()
+    End Try
   End Sub
 
   Public Shared Sub LoadFromXML(ByVal Filename As String, ByRef deviceData As Object)

@@ -325,14 +325,15 @@ Friend Class USB
             Result = FT_SetBaudRate(FT_Handle, Val(ConfigString))
 
 
-            ' Only lowercase n/e, 7/8 and stop bit 1 are recognised. Anything else, or fewer than
-            ' four fields, keeps 8 data bits, parity code 0 and stop-bit code 0.
+            ' Only lowercase n/e/o, 7/8 and stop bits 1/2 are recognised. Anything else, or fewer
+            ' than four fields, keeps 8 data bits, parity code 0 and stop-bit code 0.
             If sp.Length = 4 Then
 
 
                 Select Case sp(1)
                     Case "n" : ParityMode = 0
                     Case "e" : ParityMode = 2
+                    Case "o" : ParityMode = 1
                 End Select
 
                 Select Case sp(2)
@@ -342,6 +343,7 @@ Friend Class USB
 
                 Select Case sp(3)
                     Case "1" : StopBits = 0
+                    Case "2" : StopBits = 2
                 End Select
 
             End If

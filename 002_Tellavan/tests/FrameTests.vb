@@ -27,6 +27,19 @@ Public Class FrameTests
         Assert.Equal(AsciiProtocol.eCODE.CRC_ERROR, protocol.CheckReceivedString("{A05rds 1;3" & protocol.Checksum("{A05rds 1;2") & vbCr).Status)
         Assert.Equal(AsciiProtocol.eCODE.DATA_ERROR, protocol.CheckReceivedString("{A05rd}" & vbCr).Status)
         Assert.Equal(AsciiProtocol.eCODE.DATA_ERROR, protocol.CheckReceivedString(Nothing).Status)
+        ' A frame this short read from the line is DATA_ERROR as well.
+        Dim line As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        line.Start()
+        Dim answer = Threading.Tasks.Task.Run(Sub()
+                                                  Using client = line.AcceptTcpClient(), stream = client.GetStream()
+                                                      Do : Loop Until stream.ReadByte() = 13
+                                                      stream.Write({123, 125, 13}, 0, 3)
+                                                      stream.ReadByte()
+                                                  End Using
+                                              End Sub)
+        Dim device As New HP23.HP23(ePortType.TCP, "127.0.0.1:" & CType(line.LocalEndpoint, Net.IPEndPoint).Port, " "c, 99, False)
+        Assert.Equal("DATA_ERROR", Assert.Throws(Of ReadDataException)(Sub() device.Read(New DeviceStatusInfo)).Message)
+        line.Stop()
     End Sub
 
     <Fact>

@@ -42,6 +42,10 @@ Public Class ProbeLogTests
             Assert.Equal(0, Read(device, New HygroClip.DeviceFDAInfo).HumiAdjustCount)
             Assert.Equal(45.2F, Read(device, New DeviceMeasurement).Probe(0).Humi)
         End Using
+        ' An empty status reply reads as no acquired points.
+        Dim empty As New HygroClip.DeviceStatusInfo
+        empty.SetData("")
+        Assert.Equal(0, empty.Aquired)
     End Sub
 
     <Fact>

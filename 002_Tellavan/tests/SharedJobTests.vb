@@ -55,6 +55,19 @@ Public Class SharedJobTests
         ReadThenWriteName()
         Assert.Equal(100, reads.Last)
         Assert.Equal({0F, 100F, 100F}, writes.Take(3))
+        ' A handler that throws stops the read or write, and the USB port is free for the next call.
+        Dim usb As New HP23.HP23(ePortType.USB, standIn.Location.ToString, " "c, 99, False)
+        Dim stopping = True
+        AddHandler usb.ReadDataProgress, Sub(s, e)
+                                             If stopping And e.Progress < 100 Then Throw New ApplicationException("Stopped")
+                                         End Sub
+        AddHandler usb.WriteDataProgress, Sub(s, e)
+                                              If stopping Then Throw New ApplicationException("Stopped")
+                                          End Sub
+        Assert.Throws(Of ReadDataException)(Sub() usb.Read(New HP23Properties))
+        Assert.Throws(Of ReadDataException)(Sub() usb.Write(New DeviceBatchNames))
+        stopping = False
+        usb.Read(New DeviceBatchNames)
     End Sub
 
     <Fact>
@@ -66,6 +79,9 @@ Public Class SharedJobTests
         Assert.Equal("%rH", m.Probe(1).HumiUnit)
         Assert.Equal("Relay 1", m.Relais(0).Description)
         Assert.Equal("V2.1", m.Version)
+        ' A type-1 record cut short is skipped, and the device record after it is still read.
+        m.SetData("1;45.2;%rH;0;=;6;HP23;V2.2;23000004;Desc;0")
+        Assert.Equal("V2.2", m.Version)
     End Sub
 
 End Class

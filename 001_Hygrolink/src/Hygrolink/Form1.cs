@@ -831,6 +831,7 @@ namespace Hygrolink
 			CAppAboutDlg aboutDlg = null;
 			aboutDlg = new CAppAboutDlg();
 			aboutDlg.ShowDialog();
+			aboutDlg.Dispose();
 		}
 
 		private void BnPqLogo_Click(object sender, EventArgs e)
@@ -871,7 +872,7 @@ namespace Hygrolink
 			{
 				object languageData = new HP23LanguageData();
 				path = openFileDialog.FileName;
-				int extensionPos = path.IndexOf(".lng");
+				int extensionPos = path.IndexOf(".lng", StringComparison.OrdinalIgnoreCase);
 				// The four characters right before ".lng" must name the file's version. A V1.0b
 				// device accepts only "V1.1" files, and other devices accept anything but "V1.1".
 				// A name with fewer than four characters before ".lng" makes Substring throw.

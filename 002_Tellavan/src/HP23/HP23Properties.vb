@@ -846,7 +846,7 @@ Public Class HP23Properties
         Dim i As Integer = 0
 
         'read global device Data
-        Do While DataString.Length >= i * 2
+        Do While DataString.Length >= i * 2 + 2
             Data(i) = Val("&H0" + DataString.Substring(i * 2, 2))
             i += 1
             If (i > LENGTH - 1) Then Exit Do

@@ -930,7 +930,7 @@ Public Class DeviceProperties
     Public Property QueryString() As String
         Get
             Dim encode As New System.Text.ASCIIEncoding()
-            Return encode.GetString(Data, eAdr.QueryString, 4).Trim
+            Return encode.GetString(Data, eAdr.QueryString, 4).TrimEnd(Chr(0)).Trim
         End Get
         Set(ByVal Value As String)
             ' This pads with NUL rather than spaces to fill the 4 bytes. Only the first 4

@@ -67,7 +67,7 @@ Namespace HygroClip
                 ReDim Preserve Data(8)
             End If
             ' A leading "X" on the first field is stripped so Battery parses as a number.
-            If Data(0).Chars(0) = "X" Then
+            If Data(0).StartsWith("X") Then
                 Data(0) = Data(0).Remove(0, 1)
             End If
         End Sub
