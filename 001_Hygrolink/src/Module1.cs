@@ -7,11 +7,10 @@ internal class Module1
 	[STAThread]
 	internal static int Main(string[] args)
 	{
-		int result = 0;
 		Application.EnableVisualStyles();
 		Application.SetCompatibleTextRenderingDefault(false);
 		// Blocks until the main form closes; the exit code is always zero.
 		Application.Run(new Form1());
-		return result;
+		return 0;
 	}
 }

@@ -2,7 +2,6 @@ using System;
 using System.ComponentModel;
 using System.Diagnostics;
 using System.Drawing;
-using System.Runtime.InteropServices;
 using System.Windows.Forms;
 
 namespace Hygrolink
@@ -27,16 +26,13 @@ namespace Hygrolink
 
 		public CAppAboutDlg()
 		{
-			FileVersionInfo fileVersionInfo = null;
-			string fileName = null;
-			bool flag = false;
+			bool initialized = false;
 			// If any step below throws, the finally releases the partly built form before the
 			// exception leaves the constructor.
 			try
 			{
 				InitializeComponent();
-				fileName = Application.ExecutablePath;
-				fileVersionInfo = FileVersionInfo.GetVersionInfo(fileName);
+				FileVersionInfo fileVersionInfo = FileVersionInfo.GetVersionInfo(Application.ExecutablePath);
 				GbFileDescription.Text = fileVersionInfo.ProductName;
 				// Only major and minor form the version; build and private parts fill the Release
 				// and Build labels.
@@ -45,11 +41,11 @@ namespace Hygrolink
 				LbBuild.Text = fileVersionInfo.ProductPrivatePart.ToString();
 				LbComments.Text = fileVersionInfo.Comments;
 				LbCopyright.Text = fileVersionInfo.LegalCopyright;
-				flag = true;
+				initialized = true;
 			}
 			finally
 			{
-				if (!flag)
+				if (!initialized)
 				{
 					// Calls the base directly because the override is not needed for a form that
 					// never finished construction.
@@ -62,18 +58,12 @@ namespace Hygrolink
 		{
 			if (components != null)
 			{
-				IDisposable obj = components;
-				obj.Dispose();
+				components.Dispose();
 			}
 		}
 
 		private void InitializeComponent()
 		{
-			GroupBox groupBox = null;
-			GroupBox groupBox2 = null;
-			Label label = null;
-			Label label2 = null;
-			Label label3 = null;
 			BnOK = new Button();
 			LbCopyright = new Label();
 			LbComments = new Label();
@@ -81,25 +71,25 @@ namespace Hygrolink
 			LbBuild = new Label();
 			LbRelease = new Label();
 			LbVersion = new Label();
-			groupBox = new GroupBox();
-			groupBox2 = new GroupBox();
-			label3 = new Label();
-			label2 = new Label();
-			label = new Label();
-			groupBox.SuspendLayout();
-			groupBox2.SuspendLayout();
+			GroupBox groupBox1 = new GroupBox();
+			GroupBox groupBox3 = new GroupBox();
+			Label staticText3 = new Label();
+			Label staticText2 = new Label();
+			Label staticText1 = new Label();
+			groupBox1.SuspendLayout();
+			groupBox3.SuspendLayout();
 			GbFileDescription.SuspendLayout();
 			SuspendLayout();
-			groupBox.AutoSizeMode = AutoSizeMode.GrowAndShrink;
-			groupBox.CausesValidation = false;
-			groupBox.Controls.Add(BnOK);
-			groupBox.Controls.Add(groupBox2);
-			groupBox.Controls.Add(GbFileDescription);
-			groupBox.Location = new Point(3, 0);
-			groupBox.Name = "GroupBox1";
-			groupBox.Size = new Size(268, 155);
-			groupBox.TabIndex = 1;
-			groupBox.TabStop = false;
+			groupBox1.AutoSizeMode = AutoSizeMode.GrowAndShrink;
+			groupBox1.CausesValidation = false;
+			groupBox1.Controls.Add(BnOK);
+			groupBox1.Controls.Add(groupBox3);
+			groupBox1.Controls.Add(GbFileDescription);
+			groupBox1.Location = new Point(3, 0);
+			groupBox1.Name = "GroupBox1";
+			groupBox1.Size = new Size(268, 155);
+			groupBox1.TabIndex = 1;
+			groupBox1.TabStop = false;
 			BnOK.AutoSizeMode = AutoSizeMode.GrowAndShrink;
 			BnOK.Location = new Point(176, 12);
 			BnOK.Name = "BnOK";
@@ -108,14 +98,14 @@ namespace Hygrolink
 			BnOK.Text = "OK";
 			BnOK.UseVisualStyleBackColor = true;
 			BnOK.Click += new EventHandler(BnOK_Click);
-			groupBox2.AutoSizeMode = AutoSizeMode.GrowAndShrink;
-			groupBox2.Controls.Add(LbCopyright);
-			groupBox2.Controls.Add(LbComments);
-			groupBox2.Location = new Point(6, 82);
-			groupBox2.Name = "GroupBox3";
-			groupBox2.Size = new Size(256, 65);
-			groupBox2.TabIndex = 1;
-			groupBox2.TabStop = false;
+			groupBox3.AutoSizeMode = AutoSizeMode.GrowAndShrink;
+			groupBox3.Controls.Add(LbCopyright);
+			groupBox3.Controls.Add(LbComments);
+			groupBox3.Location = new Point(6, 82);
+			groupBox3.Name = "GroupBox3";
+			groupBox3.Size = new Size(256, 65);
+			groupBox3.TabIndex = 1;
+			groupBox3.TabStop = false;
 			LbCopyright.CausesValidation = false;
 			LbCopyright.Location = new Point(3, 44);
 			LbCopyright.Name = "LbCopyright";
@@ -132,9 +122,9 @@ namespace Hygrolink
 			GbFileDescription.Controls.Add(LbBuild);
 			GbFileDescription.Controls.Add(LbRelease);
 			GbFileDescription.Controls.Add(LbVersion);
-			GbFileDescription.Controls.Add(label3);
-			GbFileDescription.Controls.Add(label2);
-			GbFileDescription.Controls.Add(label);
+			GbFileDescription.Controls.Add(staticText3);
+			GbFileDescription.Controls.Add(staticText2);
+			GbFileDescription.Controls.Add(staticText1);
 			GbFileDescription.Location = new Point(6, 7);
 			GbFileDescription.Name = "GbFileDescription";
 			GbFileDescription.Size = new Size(160, 75);
@@ -163,31 +153,31 @@ namespace Hygrolink
 			LbVersion.TabIndex = 4;
 			LbVersion.Text = "[Version]";
 			LbVersion.TextAlign = ContentAlignment.TopRight;
-			label3.CausesValidation = false;
-			label3.Location = new Point(55, 53);
-			label3.Name = "StaticText3";
-			label3.Size = new Size(50, 15);
-			label3.TabIndex = 3;
-			label3.Text = "Build:";
-			label2.CausesValidation = false;
-			label2.Location = new Point(55, 35);
-			label2.Name = "StaticText2";
-			label2.Size = new Size(50, 15);
-			label2.TabIndex = 2;
-			label2.Text = "Release:";
-			label.CausesValidation = false;
-			label.Location = new Point(55, 17);
-			label.Name = "StaticText1";
-			label.Size = new Size(50, 15);
-			label.TabIndex = 1;
-			label.Text = "Version:";
+			staticText3.CausesValidation = false;
+			staticText3.Location = new Point(55, 53);
+			staticText3.Name = "StaticText3";
+			staticText3.Size = new Size(50, 15);
+			staticText3.TabIndex = 3;
+			staticText3.Text = "Build:";
+			staticText2.CausesValidation = false;
+			staticText2.Location = new Point(55, 35);
+			staticText2.Name = "StaticText2";
+			staticText2.Size = new Size(50, 15);
+			staticText2.TabIndex = 2;
+			staticText2.Text = "Release:";
+			staticText1.CausesValidation = false;
+			staticText1.Location = new Point(55, 17);
+			staticText1.Name = "StaticText1";
+			staticText1.Size = new Size(50, 15);
+			staticText1.TabIndex = 1;
+			staticText1.Text = "Version:";
 			AcceptButton = BnOK;
 			AutoScaleDimensions = new SizeF(6f, 13f);
 			AutoScaleMode = AutoScaleMode.Font;
 			AutoSizeMode = AutoSizeMode.GrowAndShrink;
 			CausesValidation = false;
 			ClientSize = new Size(274, 160);
-			Controls.Add(groupBox);
+			Controls.Add(groupBox1);
 			FormBorderStyle = FormBorderStyle.FixedDialog;
 			MaximizeBox = false;
 			MinimizeBox = false;
@@ -197,8 +187,8 @@ namespace Hygrolink
 			SizeGripStyle = SizeGripStyle.Hide;
 			StartPosition = FormStartPosition.CenterParent;
 			Text = "About Hygrolink";
-			groupBox.ResumeLayout(false);
-			groupBox2.ResumeLayout(false);
+			groupBox1.ResumeLayout(false);
+			groupBox3.ResumeLayout(false);
 			GbFileDescription.ResumeLayout(false);
 			ResumeLayout(false);
 		}
@@ -208,7 +198,7 @@ namespace Hygrolink
 			Close();
 		}
 
-		protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
+		protected override void Dispose(bool disposing)
 		{
 			if (disposing)
 			{

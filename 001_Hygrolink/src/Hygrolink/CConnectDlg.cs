@@ -94,17 +94,13 @@ namespace Hygrolink
                 mActivePorts[j] = tPorts[i];
                 j++;
              }
-             catch (ReadDataException e)
+             catch (ReadDataException)
              {
                  // A port whose read or write fails is skipped, so it is neither listed nor
                  // stored.
-                 IDisposable idis = e as System.IDisposable;
-                 if (idis != null) idis.Dispose();
              }
-             catch (WriteDataException e)
+             catch (WriteDataException)
              {
-                 IDisposable idis = e as System.IDisposable;
-                 if (idis != null) idis.Dispose();
              }
           }
           if (CbDevSelect.Items.Count > 0)

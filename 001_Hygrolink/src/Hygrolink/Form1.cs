@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.IO;
@@ -78,11 +77,7 @@ namespace Hygrolink
 		{
 			if (this.components != null)
 			{
-				IDisposable disposable = this.components;
-				if (disposable != null)
-				{
-					disposable.Dispose();
-				}
+				this.components.Dispose();
 			}
 		}
 
@@ -92,13 +87,10 @@ namespace Hygrolink
 		/// </summary>
 		private bool GetDevInfo()
 		{
-			DeviceMeasurement deviceMeasurement = null;
-			DeviceStatusInfo deviceStatusInfo = null;
-			bool result;
 			try
 			{
-				deviceStatusInfo = new DeviceStatusInfo();
-				deviceMeasurement = new DeviceMeasurement();
+				DeviceStatusInfo deviceStatusInfo = new DeviceStatusInfo();
+				DeviceMeasurement deviceMeasurement = new DeviceMeasurement();
 				this.mDevName = string.Empty;
 				this.mDevSerNo = string.Empty;
 				this.mDevVersion = string.Empty;
@@ -113,18 +105,11 @@ namespace Hygrolink
 				this.mDevSerNo = deviceMeasurement.Serialnumber;
 				this.mDevVersion = deviceMeasurement.Version;
 			}
-			catch (ReadDataException ex)
+			catch (ReadDataException)
 			{
-				IDisposable disposable = ex as IDisposable;
-				if (disposable != null)
-				{
-					disposable.Dispose();
-				}
-				result = false;
-				return result;
+				return false;
 			}
-			result = true;
-			return result;
+			return true;
 		}
 
 		private void Disconnect()
@@ -158,84 +143,46 @@ namespace Hygrolink
 		private void FmtLoggData(ref string DataStr, DeviceMeasurement DevMeas, DeviceLogFile LogFile, int PrbNo, int Offset)
 		{
 			int entryNo = 1;
-			string dateText = null;
-			string timeText = null;
-			string humiText = null;
-			string moistureText = null;
-			string cmMoistureText = null;
-			string tempText = null;
 			DataStr = string.Format("{0}\t{1}\t{2}\r\n", DevMeas.Probe[PrbNo].ProbeDescription, DevMeas.Probe[PrbNo].ProbeSerialnumber, DevMeas.Probe[PrbNo].ProbeVersion);
 			DataStr = DataStr + string.Format("n\tDate\tTime\tHumidity[{0}]\t[%M]\t[%CM]\tTemperature[{1}]\r\n", DevMeas.Probe[PrbNo].HumiUnit, DevMeas.Probe[PrbNo].TempUnit);
-			using (List<DeviceLogFile.LoggEntry>.Enumerator enumerator = LogFile.LoggData.GetEnumerator())
+			foreach (DeviceLogFile.LoggEntry entry in LogFile.LoggData)
 			{
-				while (enumerator.MoveNext())
+				string dateText = entry.Time.ToString("dd.MM.yyyy");
+				string timeText = entry.Time.ToString("HH:mm:ss");
+				string humiText = "--.-";
+				string moistureText = "--.-";
+				string cmMoistureText = "--.-";
+				string tempText = "--.-";
+				// A negative value means no valid reading; the row is still written, with
+				// "--.-" in every derived column.
+				if (entry.Values[Offset] >= 0.0)
 				{
-					DeviceLogFile.LoggEntry entry = enumerator.Current;
-					DateTime entryDate = entry.Time;
-					dateText = string.Format("{0}", new object[]
-					{
-						entryDate.ToString("dd.MM.yyyy")
-					});
-					DateTime entryTime = entry.Time;
-					timeText = string.Format("{0}", new object[]
-					{
-						entryTime.ToString("HH:mm:ss")
-					});
-					humiText = "--.-";
-					moistureText = "--.-";
-					cmMoistureText = "--.-";
-					tempText = "--.-";
-					// A negative value means no valid reading; the row is still written, with
-					// "--.-" in every derived column.
-					if (entry.Values[Offset] >= 0.0)
-					{
-						double moisture = 0.0;
-						double cmMoisture = 0.0;
-						humiText = string.Format("{0}", entry.Values[Offset]);
-						// Worked example: a reading of 50 gives %M = 3.0 and %CM = 0.051449 * 9 +
-						// 0.36 * 3 = 1.543 before rounding, shown as 3 and 1.54. Rounding comes
-						// after %CM is computed so the squared term uses the unrounded %M.
-						moisture = 0.06 * entry.Values[Offset];
-						cmMoisture = 0.051449 * moisture * moisture + 0.36 * moisture;
-						moisture = Math.Round(moisture, 2);
-						moistureText = string.Format("{0}", moisture);
-						cmMoisture = Math.Round(cmMoisture, 2);
-						cmMoistureText = string.Format("{0}", cmMoisture);
-					}
-					// The temperature value sits right after its humidity value, so a probe's pair
-					// is Offset and Offset + 1.
-					if (entry.Values[Offset + 1] >= 0.0)
-					{
-						tempText = string.Format("{0}", entry.Values[Offset + 1]);
-					}
-					DataStr = DataStr + string.Format("{0}\t{1}\t{2}\t{3}\t{4}\t{5}\t{6}\r\n", new object[]
-					{
-						entryNo,
-						dateText,
-						timeText,
-						humiText,
-						moistureText,
-						cmMoistureText,
-						tempText
-					});
-					entryNo++;
+					humiText = string.Format("{0}", entry.Values[Offset]);
+					// Worked example: a reading of 50 gives %M = 3.0 and %CM = 0.051449 * 9 +
+					// 0.36 * 3 = 1.543 before rounding, shown as 3 and 1.54. Rounding comes
+					// after %CM is computed so the squared term uses the unrounded %M.
+					double moisture = 0.06 * entry.Values[Offset];
+					double cmMoisture = 0.051449 * moisture * moisture + 0.36 * moisture;
+					moisture = Math.Round(moisture, 2);
+					moistureText = string.Format("{0}", moisture);
+					cmMoisture = Math.Round(cmMoisture, 2);
+					cmMoistureText = string.Format("{0}", cmMoisture);
 				}
+				// The temperature value sits right after its humidity value, so a probe's pair
+				// is Offset and Offset + 1.
+				if (entry.Values[Offset + 1] >= 0.0)
+				{
+					tempText = string.Format("{0}", entry.Values[Offset + 1]);
+				}
+				DataStr = DataStr + string.Format("{0}\t{1}\t{2}\t{3}\t{4}\t{5}\t{6}\r\n", entryNo, dateText, timeText, humiText, moistureText, cmMoistureText, tempText);
+				entryNo++;
 			}
 			DataStr += "\r\n";
 		}
 
 		private void InitializeComponent()
 		{
-			ComponentResourceManager resources = null;
-			ToolStrip toolStrip = null;
-			ToolStripSeparator toolStripSeparator1 = null;
-			ToolStripSeparator toolStripSeparator2 = null;
-			Label staticText = null;
-			StatusStrip statusStrip = null;
-			PictureBox devicePic = null;
-			ToolStripItem[] toolbarItems = null;
-			ToolStripItem[] statusItems = null;
-			resources = new ComponentResourceManager(typeof(Form1));
+			ComponentResourceManager resources = new ComponentResourceManager(typeof(Form1));
 			this.BnConnect = new ToolStripButton();
 			this.BnDisconnect = new ToolStripButton();
 			this.BnDownload = new ToolStripButton();
@@ -246,12 +193,12 @@ namespace Hygrolink
 			this.LbStatusbar = new ToolStripStatusLabel();
 			this.LbDeviceInfo = new Label();
 			this.LlbLanguage = new LinkLabel();
-			toolStrip = new ToolStrip();
-			toolStripSeparator1 = new ToolStripSeparator();
-			toolStripSeparator2 = new ToolStripSeparator();
-			staticText = new Label();
-			statusStrip = new StatusStrip();
-			devicePic = new PictureBox();
+			ToolStrip toolStrip = new ToolStrip();
+			ToolStripSeparator toolStripSeparator1 = new ToolStripSeparator();
+			ToolStripSeparator toolStripSeparator2 = new ToolStripSeparator();
+			Label staticText = new Label();
+			StatusStrip statusStrip = new StatusStrip();
+			PictureBox devicePic = new PictureBox();
 			toolStrip.SuspendLayout();
 			statusStrip.SuspendLayout();
 			((ISupportInitialize)devicePic).BeginInit();
@@ -260,7 +207,7 @@ namespace Hygrolink
 			toolStrip.BackgroundImageLayout = ImageLayout.None;
 			toolStrip.GripStyle = ToolStripGripStyle.Hidden;
 			toolStrip.ImageScalingSize = new Size(32, 32);
-			toolbarItems = new ToolStripItem[]
+			toolStrip.Items.AddRange(new ToolStripItem[]
 			{
 				this.BnConnect,
 				this.BnDisconnect,
@@ -271,8 +218,7 @@ namespace Hygrolink
 				this.BnUpdate,
 				this.BnAppAbout,
 				this.BnPqLogo
-			};
-			toolStrip.Items.AddRange(toolbarItems);
+			});
 			toolStrip.Location = new Point(0, 0);
 			toolStrip.Name = "Toolbar";
 			toolStrip.RenderMode = ToolStripRenderMode.System;
@@ -349,11 +295,10 @@ namespace Hygrolink
 			staticText.Size = new Size(60, 52);
 			staticText.TabIndex = 10;
 			staticText.Text = "Device:\r\nSerial:\r\nVersion:\r\nLanguage:";
-			statusItems = new ToolStripItem[]
+			statusStrip.Items.AddRange(new ToolStripItem[]
 			{
 				this.LbStatusbar
-			};
-			statusStrip.Items.AddRange(statusItems);
+			});
 			statusStrip.Location = new Point(0, 153);
 			statusStrip.Name = "StatusBar";
 			statusStrip.Size = new Size(494, 22);
@@ -457,13 +402,7 @@ namespace Hygrolink
 
 		private void BnDownload_Click(object sender, EventArgs e)
 		{
-			string logText = null;
-			string batchText = null;
-			DeviceMeasurement deviceMeasurement = null;
 			IReadProperty readProp = null;
-			string deviceInfo = null;
-			DeviceStatusInfo deviceStatusInfo = null;
-			DeviceLogFile deviceLogFile = null;
 			string bothProbesData = null;
 			string probe1Data = null;
 			string probe2Data = null;
@@ -471,9 +410,9 @@ namespace Hygrolink
 			// ProductVersion may use commas; they are swapped for dots so Version can parse it,
 			// and only three parts are printed.
 			Version version = new Version(Application.ProductVersion.Replace(',', '.'));
-			logText = string.Format("{0}\tV{1}\r\n\r\n", Application.ProductName, version.ToString(3));
-			batchText = logText;
-			deviceMeasurement = new DeviceMeasurement();
+			string logText = string.Format("{0}\tV{1}\r\n\r\n", Application.ProductName, version.ToString(3));
+			string batchText = logText;
+			DeviceMeasurement deviceMeasurement = new DeviceMeasurement();
 			bool readOk = false;
 			// The first two failures ask whether to retry; the third disconnects without asking.
 			// Cancel returns before anything is read or saved.
@@ -485,13 +424,8 @@ namespace Hygrolink
 					readProp = deviceMeasurement;
 					this.mDevice.Read(ref readProp);
 				}
-				catch (ReadDataException ex)
+				catch (ReadDataException)
 				{
-					IDisposable disposable = ex as IDisposable;
-					if (disposable != null)
-					{
-						disposable.Dispose();
-					}
 					readOk = false;
 					if (attempt < 2)
 					{
@@ -510,14 +444,14 @@ namespace Hygrolink
 					}
 				}
 			}
-			deviceInfo = string.Format("Device information:\r\nName\t{0}\r\nSerial no.\t{1}\r\nVersion\t{2}\r\n\r\n", deviceMeasurement.Description, deviceMeasurement.Serialnumber, deviceMeasurement.Version);
+			string deviceInfo = string.Format("Device information:\r\nName\t{0}\r\nSerial no.\t{1}\r\nVersion\t{2}\r\n\r\n", deviceMeasurement.Description, deviceMeasurement.Serialnumber, deviceMeasurement.Version);
 			logText = logText + deviceInfo;
 			batchText += deviceInfo;
 			this.LbStatusbar.Text = "Read log data...";
 			this.Cursor = Cursors.WaitCursor;
 			this.Refresh();
-			deviceStatusInfo = new DeviceStatusInfo();
-			deviceLogFile = new DeviceLogFile();
+			DeviceStatusInfo deviceStatusInfo = new DeviceStatusInfo();
+			DeviceLogFile deviceLogFile = new DeviceLogFile();
 			try
 			{
 				// The log status is read first because it decides whether the log body is read at
@@ -533,14 +467,9 @@ namespace Hygrolink
 					this.mDevice.Read(ref readProp);
 				}
 			}
-			catch (ReadDataException ex)
+			catch (ReadDataException)
 			{
 				MessageBox.Show(this, "Failed to read log data.", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
-				IDisposable disposable = ex as IDisposable;
-				if (disposable != null)
-				{
-					disposable.Dispose();
-				}
 			}
 			// If reading the log failed, whatever was already collected is still written; with no
 			// entries the log file holds only the header and device information.
@@ -593,65 +522,42 @@ namespace Hygrolink
 						batchText += string.Format("Batch {0}:\r\n", i + 1);
 						// Batch rows always take their units from probe 1.
 						batchText += string.Format("n\tDate\tTime\tHumidity[{0}]\t[%M]\t[%CM]\tTemperature[{1}]\r\n", deviceMeasurement.Probe[0].HumiUnit, deviceMeasurement.Probe[0].TempUnit);
-						using (List<DeviceBatchFile.LoggEntry>.Enumerator enumerator = deviceBatchFile.LoggData.GetEnumerator())
+						foreach (DeviceBatchFile.LoggEntry entry in deviceBatchFile.LoggData)
 						{
-							while (enumerator.MoveNext())
+							string dateText = entry.Time.ToString("dd.MM.yyyy");
+							string timeText = entry.Time.ToString("HH:mm:ss");
+							string humiText = "--.-";
+							string moistureText = "--.-";
+							string cmMoistureText = "--.-";
+							string tempText = "--.-";
+							if (entry.Humi >= 0.0)
 							{
-								DeviceBatchFile.LoggEntry entry = enumerator.Current;
-								DateTime time = entry.Time;
-								string dateText = string.Format("{0}", time.ToString("dd.MM.yyyy"));
-								DateTime time2 = entry.Time;
-								string timeText = string.Format("{0}", time2.ToString("HH:mm:ss"));
-								string humiText = "--.-";
-								string moistureText = "--.-";
-								string cmMoistureText = "--.-";
-								string tempText = "--.-";
-								if (entry.Humi >= 0.0)
-								{
-									double moisture = 0.0;
-									double cmMoisture = 0.0;
-									humiText = string.Format("{0}", entry.Humi);
-									moisture = 0.06 * entry.Humi;
-									cmMoisture = 0.051449 * moisture * moisture + 0.36 * moisture;
-									moisture = Math.Round(moisture, 2);
-									moistureText = string.Format("{0}", moisture);
-									cmMoisture = Math.Round(cmMoisture, 2);
-									cmMoistureText = string.Format("{0}", cmMoisture);
-								}
-								if (entry.Temp >= 0.0)
-								{
-									tempText = string.Format("{0}", entry.Temp);
-								}
-								batchText += string.Format("{0}\t{1}\t{2}\t{3}\t{4}\t{5}\t{6}\r\n", new object[]
-								{
-									entryNo,
-									dateText,
-									timeText,
-									humiText,
-									moistureText,
-									cmMoistureText,
-									tempText
-								});
-								entryNo++;
+								humiText = string.Format("{0}", entry.Humi);
+								double moisture = 0.06 * entry.Humi;
+								double cmMoisture = 0.051449 * moisture * moisture + 0.36 * moisture;
+								moisture = Math.Round(moisture, 2);
+								moistureText = string.Format("{0}", moisture);
+								cmMoisture = Math.Round(cmMoisture, 2);
+								cmMoistureText = string.Format("{0}", cmMoisture);
 							}
+							if (entry.Temp >= 0.0)
+							{
+								tempText = string.Format("{0}", entry.Temp);
+							}
+							batchText += string.Format("{0}\t{1}\t{2}\t{3}\t{4}\t{5}\t{6}\r\n", entryNo, dateText, timeText, humiText, moistureText, cmMoistureText, tempText);
+							entryNo++;
 						}
 						batchText += "\r\n";
 					}
 				}
-				catch (ReadDataException ex)
+				catch (ReadDataException)
 				{
-					byte bit = 1;
-					failedBatches |= (byte)(bit << i);
-					IDisposable disposable = ex as IDisposable;
-					if (disposable != null)
-					{
-						disposable.Dispose();
-					}
+					failedBatches |= (byte)(1 << i);
 				}
 			}
 			if (noBatchData)
 			{
-				batchText += string.Format("No data saved\r\n", new object[0]);
+				batchText += "No data saved\r\n";
 			}
 			if (failedBatches != 0)
 			{
@@ -665,7 +571,7 @@ namespace Hygrolink
 					{
 						failedText += string.Format("Batch {0}\n", j);
 					}
-					bitMask = (byte)((uint)bitMask << 1);
+					bitMask <<= 1;
 				}
 				MessageBox.Show(this, failedText, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
 			}
@@ -708,11 +614,6 @@ namespace Hygrolink
 						fileName = saveFileDialog.FileName.Substring(separatorPos + 1);
 						string errorText = string.Format("Unable to save {0}", fileName);
 						MessageBox.Show(this, string.Format("{0}\n{1}", errorText, ex.Message), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Hand);
-						IDisposable disposable = ex as IDisposable;
-						if (disposable != null)
-						{
-							disposable.Dispose();
-						}
 					}
 				}
 				finally
@@ -746,11 +647,6 @@ namespace Hygrolink
 						fileName = saveFileDialog.FileName.Substring(separatorPos + 1);
 						string errorText = string.Format("Unable to save {0}", fileName);
 						MessageBox.Show(this, string.Format("{0}\n{1}", errorText, ex.Message), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Hand);
-						IDisposable disposable = ex as IDisposable;
-						if (disposable != null)
-						{
-							disposable.Dispose();
-						}
 					}
 				}
 				finally
@@ -784,14 +680,9 @@ namespace Hygrolink
 					{
 						this.mDevice.ClearBatch(i);
 					}
-					catch (ReadDataException ex)
+					catch (ReadDataException)
 					{
 						clearFailed = true;
-						IDisposable disposable = ex as IDisposable;
-						if (disposable != null)
-						{
-							disposable.Dispose();
-						}
 					}
 				}
 			}
@@ -804,32 +695,20 @@ namespace Hygrolink
 
 		private void BnUpdate_Click(object sender, EventArgs e)
 		{
-			ManagedAutoUpdate managedAutoUpdate = null;
-			managedAutoUpdate = new ManagedAutoUpdate();
-			string productName = Application.ProductName;
-			IntPtr handle = this.Handle;
+			ManagedAutoUpdate managedAutoUpdate = new ManagedAutoUpdate();
 			// When the update wizard returns true the form closes. The object is then disposed a
 			// second time below, since there is no return after Close.
-			if (managedAutoUpdate.ShowWizzard(handle, productName, false))
+			if (managedAutoUpdate.ShowWizzard(this.Handle, Application.ProductName, false))
 			{
-				IDisposable disposable = managedAutoUpdate;
-				if (disposable != null)
-				{
-					disposable.Dispose();
-				}
+				managedAutoUpdate.Dispose();
 				base.Close();
 			}
-			IDisposable updateDisposable = managedAutoUpdate;
-			if (updateDisposable != null)
-			{
-				updateDisposable.Dispose();
-			}
+			managedAutoUpdate.Dispose();
 		}
 
 		private void BnAppAbout_Click(object sender, EventArgs e)
 		{
-			CAppAboutDlg aboutDlg = null;
-			aboutDlg = new CAppAboutDlg();
+			CAppAboutDlg aboutDlg = new CAppAboutDlg();
 			aboutDlg.ShowDialog();
 			aboutDlg.Dispose();
 		}
@@ -840,20 +719,14 @@ namespace Hygrolink
 			{
 				System.Diagnostics.Process.Start("http://www.melrebex.com/");
 			}
-			catch (Exception ex)
+			catch (Exception)
 			{
-				IDisposable disposable = ex as IDisposable;
-				if (disposable != null)
-				{
-					disposable.Dispose();
-				}
 			}
 		}
 
 		private void LlbLanguage_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e)
 		{
-			string path = null;
-			path = Application.StartupPath + "\\languages";
+			string path = Application.StartupPath + "\\languages";
 			// Devices reporting "V1.0b" take language files from the V1.1 folder; every other
 			// version uses V2.1.
 			string devVersion = this.mDevVersion.Replace(" ", "");
@@ -904,14 +777,9 @@ namespace Hygrolink
 							this.Disconnect();
 						}
 					}
-					catch (Exception ex)
+					catch (Exception)
 					{
 						MessageBox.Show(this, "Failed to download language setup.", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
-						IDisposable disposable = ex as IDisposable;
-						if (disposable != null)
-						{
-							disposable.Dispose();
-						}
 					}
 				}
 				this.Cursor = Cursors.Default;
@@ -928,14 +796,16 @@ namespace Hygrolink
 				try
 				{
 					this.DisposeComponents();
-					return;
 				}
 				finally
 				{
 					base.Dispose(true);
 				}
 			}
-			base.Dispose(false);
+			else
+			{
+				base.Dispose(false);
+			}
 		}
 	}
 }
