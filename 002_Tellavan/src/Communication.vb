@@ -30,7 +30,7 @@ Friend Class Communication
   Private Shared m_EthernetTimeoutOffset As Integer = 500
   Private Shared m_USBTimeoutOffset As Integer
   Private Shared m_RS232TimeoutOffset As Integer
-  Private Shared messagesLock As New Object
+  Private Shared driverLock As New Object
 
   Public Shared Property EthernetTimeoutOffset As Integer
     Get
@@ -77,7 +77,7 @@ Friend Class Communication
       d = SearchDriver(Port, Address)
 
       If d = -1 Then
-        SyncLock messagesLock
+        SyncLock driverLock
         If Port = ePortType.COM Then Driver.Add(New RS232(CByte(Address), m_RS232TimeoutOffset))
         If Port = ePortType.COM_API Then Driver.Add(New RS232API(CByte(Address), m_RS232TimeoutOffset))
         If Port = ePortType.USB Then Driver.Add(New USB(CInt(Address), m_USBTimeoutOffset))
@@ -97,7 +97,6 @@ Friend Class Communication
           HandleCount += 1
           Driver(d).Handle = HandleCount
           Open = HandleCount
-          If Wait = 1000 Then Exit While
           Exit While
         ElseIf res = eOpenResult.Busy Then
           Sleep(10)
@@ -130,8 +129,6 @@ Friend Class Communication
     Dim d = SearchDriver(Handle)
     If d >= 0 Then
       Driver(d).Write(Data)
-    Else
-      d = -2
     End If
   End Sub
 
@@ -210,7 +207,7 @@ Friend Class Communication
     Dim d As IPortDriver
     SearchDriver = -1
     If Driver Is Nothing Then Return SearchDriver
-    SyncLock messagesLock
+    SyncLock driverLock
     For Each d In Driver
       If d.Handle = Handle Then SearchDriver = Driver.IndexOf(d)
     Next

@@ -508,7 +508,7 @@ Public Class DeviceBase
     ''' <exception cref="Tellavan.ReadDataException">Throw this Exception if Test was not succesfull</exception>
     Friend Sub TestCommand(ByRef TestParameter As ITestCommand)
 
-        Dim Respone As AsciiProtocol.Response
+        Dim Response As AsciiProtocol.Response
         Dim ReadCommand As String, ReadData As String
         Dim Handle As Integer
         Dim testDelay As Integer = 400
@@ -539,10 +539,10 @@ Public Class DeviceBase
                     Me.Protocol.WriteMessage(Handle, ReadCommand, ReadData)
                 End If
                 If testDelay > 0 Then
-                    Respone = Me.Protocol.ReadMessage(Handle, testDelay)
+                    Response = Me.Protocol.ReadMessage(Handle, testDelay)
                     If Me.Slave Then
-                        If Respone.Status = AsciiProtocol.eCODE.SUCCESS And Respone.Command = (ReadCommand.Substring(0, 3)) Then
-                            Respone = Me.Protocol.ReadMessage(Handle, testDelay)
+                        If Response.Status = AsciiProtocol.eCODE.SUCCESS And Response.Command = (ReadCommand.Substring(0, 3)) Then
+                            Response = Me.Protocol.ReadMessage(Handle, testDelay)
                         End If
                     End If
                 End If
@@ -552,13 +552,13 @@ Public Class DeviceBase
                     ReDim testResults(0)
                     TestParameter.Result = testResults
                     TestParameter.Result(0) = "[Test has no Answer]"
-                    Respone.Status = AsciiProtocol.eCODE.SUCCESS
+                    Response.Status = AsciiProtocol.eCODE.SUCCESS
                 Else
-                    If Respone.Status = AsciiProtocol.eCODE.SUCCESS Then
-                        If Respone.Command = "tst" Then
+                    If Response.Status = AsciiProtocol.eCODE.SUCCESS Then
+                        If Response.Command = "tst" Then
                             ' Each semicolon-separated field of the reply becomes one entry in
                             ' Result.
-                            testResponse = Respone.Data.Split(";"c)
+                            testResponse = Response.Data.Split(";"c)
                             ReDim testResults(testResponse.Length - 1)
                             TestParameter.Result = testResults
 
@@ -571,11 +571,11 @@ Public Class DeviceBase
             Else
                 ' Any failure to open the port is reported as PORT_BUSY here. There is no separate
                 ' port error in this method.
-                Respone.Status = AsciiProtocol.eCODE.PORT_BUSY
+                Response.Status = AsciiProtocol.eCODE.PORT_BUSY
             End If
 
-            If Respone.Status <> AsciiProtocol.eCODE.SUCCESS Then
-                Throw New Tellavan.ReadDataException(([Enum].GetName(GetType(AsciiProtocol.eCODE), Respone.Status)))
+            If Response.Status <> AsciiProtocol.eCODE.SUCCESS Then
+                Throw New Tellavan.ReadDataException(([Enum].GetName(GetType(AsciiProtocol.eCODE), Response.Status)))
             End If
         Catch writeException As ReadDataException
             Throw

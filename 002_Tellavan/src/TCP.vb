@@ -2,7 +2,6 @@ Imports System
 Imports System.IO.Ports
 Imports System.Threading
 
-Imports System.Object
 Imports System.Net.Sockets
 Imports System.IO
 

@@ -21,22 +21,22 @@ Public Class Tools
 
   Public Shared Sub LoadFromXML(ByVal Filename As String, ByRef deviceData As Object)
     Dim x As XmlSerializer
-    Dim xtw As XmlTextReader = Nothing
+    Dim xtr As XmlTextReader = Nothing
     '
     Try
       x = New XmlSerializer(deviceData.GetType)
-      xtw = New XmlTextReader(Filename)
+      xtr = New XmlTextReader(Filename)
       ' Stops the reader from fetching external DTDs or entities named in the file.
-      xtw.XmlResolver = Nothing
+      xtr.XmlResolver = Nothing
       ' Replaces the caller's variable with a new instance. The object passed in is only used
       ' for its type.
-      deviceData = x.Deserialize(xtw)
+      deviceData = x.Deserialize(xtr)
       '
-      xtw.Close()
+      xtr.Close()
     Finally
       ' Closes the reader when Deserialize threw before the normal Close.
-      If (Not (xtw Is Nothing)) AndAlso (xtw.ReadState <> System.Xml.ReadState.Closed) Then
-        xtw.Close()
+      If (Not (xtr Is Nothing)) AndAlso (xtr.ReadState <> System.Xml.ReadState.Closed) Then
+        xtr.Close()
       End If
     End Try
   End Sub

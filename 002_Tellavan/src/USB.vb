@@ -122,7 +122,7 @@ Friend Class USB
         Dim strSerial As String = ""
         Dim ftRes As Int32
 
-        ftRes = FT_GetNumDevices(lngNumDevs, strSerial, &H80000000)
+        ftRes = FT_GetNumDevices(lngNumDevs, strSerial, FT_LIST_NUMBER_ONLY)
         ListDevices = lngNumDevs
 
     End Function
@@ -205,13 +205,12 @@ Friend Class USB
     End Function
 
     ''' <summary>
-    ''' Maps a list index to a location id. An index above 15 (the value of
-    ''' FT_EEPROM_NOT_PROGRAMMED) is left alone, which keeps PortAddress(USBIndex) inside the
-    ''' 16-slot array.
+    ''' Maps a list index to a location id. An index above 15 is left alone, which keeps
+    ''' PortAddress(USBIndex) inside the 16-slot array.
     ''' </summary>
     Private Sub SetDeviceLocation()
         Dim PortAddress(15) As Integer
-        If USBIndex > FT_EEPROM_NOT_PROGRAMMED Then Exit Sub
+        If USBIndex > PortAddress.Length - 1 Then Exit Sub
         Dim lngNumDevs As Integer
         Dim ftRes As Integer
         ftRes = FT_ListDevices(PortAddress, lngNumDevs, FT_LIST_ALL Or FT_OPEN_BY_LOCATION)
@@ -273,8 +272,8 @@ Friend Class USB
         SyncLock Me
             If m_PortOpen = True Then
                 FT_Close(FT_Handle)
-                ' Pauses 10 ms, the value of this constant, matching the TCP driver's Close.
-                Threading.Thread.Sleep(FT_FAILED_TO_WRITE_DEVICE)
+                ' Pauses 10 ms, matching the TCP driver's Close.
+                Threading.Thread.Sleep(10)
 
                 m_PortOpen = False
 

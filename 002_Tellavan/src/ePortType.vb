@@ -1,4 +1,3 @@
-Imports System.Xml.XPath
 
 ''' <summary>
 ''' Kinds of link a port driver can run over.

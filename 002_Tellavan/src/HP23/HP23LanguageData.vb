@@ -134,7 +134,7 @@ Public Class HP23LanguageData : Implements IWriteProperty
         End While
 
         'Make an array that can be assigned to the languages object
-        Me.m_Text10 = CType(text10.ToArray, String())
+        Me.m_Text10 = text10.ToArray
         reader.Close()
     End Sub
 
@@ -143,15 +143,15 @@ Public Class HP23LanguageData : Implements IWriteProperty
     ''' Reads a file containing 21-character strings (e.g. LanDeDia.txt), each separated by carriage returns.
     ''' </summary>
     Public Sub ReadText21FromFile(ByVal FileName As String)
-        Dim text10 As New List(Of String)
+        Dim text21 As New List(Of String)
         Dim reader As New System.IO.StreamReader(FileName, System.Text.Encoding.Default)
         'Process each line 
         While reader.Peek >= 0
-            text10.Add(reader.ReadLine)
+            text21.Add(reader.ReadLine)
         End While
 
         'Make an array that can be assigned to the languages object
-        Me.m_Text21 = CType(text10.ToArray(), String())
+        Me.m_Text21 = text21.ToArray()
         reader.Close()
     End Sub
 

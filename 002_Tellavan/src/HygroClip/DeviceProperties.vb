@@ -978,7 +978,7 @@ Public Class DeviceProperties
         Dim i As Integer
         ' The reply is expected to be LENGTH numbers, each followed by ";". The trailing ";"
         ' leaves an empty last part, so 155 values split into 156 parts.
-        Dim Values() As String = DataString.Split(CType(";", Char))
+        Dim Values() As String = DataString.Split(";"c)
 
         ' A reply with any other count is ignored, and Data keeps its previous content without an
         ' error.
@@ -1214,7 +1214,7 @@ Friend Class DeviceSensorQuality
             If Value Then
                 Data(28) = &H1
             Else
-                Data(28) = CType(&H0, Byte)
+                Data(28) = &H0
             End If
         End Set
     End Property
@@ -1272,7 +1272,7 @@ Friend Class DeviceSensorQuality
     ''' <param name="DataString">Antwortstring vom Gerät</param>
     Protected Friend Sub SetData(ByRef DataString As String) Implements IReadProperty.SetData
         Dim i As Integer
-        Dim Values() As String = DataString.Split(CType(";", Char))
+        Dim Values() As String = DataString.Split(";"c)
 
         If (Values.Length = (LENGTH + 1)) Then
             For i = 0 To Values.Length - 2
